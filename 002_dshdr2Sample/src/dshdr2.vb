@@ -233,26 +233,26 @@ Public Class dshdr2
     '-------------------------------------------------------------------------------------
     ' define for Item Code
     '-------------------------------------------------------------------------------------
-    Public Const ICODE_L = 0
+    Public Const ITEM_L = 0
     ''' <summary>
     ''' Item codes reach the library unchanged as icode, so these values must stay exactly as the
-    ''' library defines them. They are not in ascending order by type. For example, ICODE_I8 is 24
-    ''' while ICODE_I1 is 25.
+    ''' library defines them. They are not in ascending order by type. For example, ITEM_I8 is 24
+    ''' while ITEM_I1 is 25.
     ''' </summary>
-    Public Const ICODE_A = 16
-    Public Const ICODE_J = 17
-    Public Const ICODE_B = 8
-    Public Const ICODE_I1 = 25
-    Public Const ICODE_I2 = 26
-    Public Const ICODE_I4 = 28
-    Public Const ICODE_I8 = 24
-    Public Const ICODE_U1 = 41
-    Public Const ICODE_U2 = 42
-    Public Const ICODE_U4 = 44
-    Public Const ICODE_U8 = 40
-    Public Const ICODE_F4 = 36
-    Public Const ICODE_F8 = 32
-    Public Const ICODE_BOOLEAN = 9
+    Public Const ITEM_A = 16
+    Public Const ITEM_J = 17
+    Public Const ITEM_B = 8
+    Public Const ITEM_I1 = 25
+    Public Const ITEM_I2 = 26
+    Public Const ITEM_I4 = 28
+    Public Const ITEM_I8 = 24
+    Public Const ITEM_U1 = 41
+    Public Const ITEM_U2 = 42
+    Public Const ITEM_U4 = 44
+    Public Const ITEM_U8 = 40
+    Public Const ITEM_F4 = 36
+    Public Const ITEM_F8 = 32
+    Public Const ITEM_BOOL = 9
     Public Const ICODE_END = 61
 
     '-------------------------------------------------------------------------------------

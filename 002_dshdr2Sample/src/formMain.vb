@@ -542,9 +542,9 @@ Public Class formMain
         Dim bufA As IntPtr = Marshal.AllocCoTaskMem(1024)        'block errorになるので
 
         i = dshdr2.D_GetItem(rmsg, rmsg.nextx, bufA, 1024)
-        ' PtrToStringAnsi stops at the first zero byte, so the text is padded with spaces or cut
-        ' to exactly i characters. Example: i = 6 with "DSH100xy" read gives "DSH100".
-        ptxt = Marshal.PtrToStringAnsi(bufA)
+        ' The item's bytes carry no terminator, so only its i characters are read, and the text is
+        ' padded with spaces or cut to exactly i characters. Example: i = 6 gives "DSH100".
+        If i > 0 Then ptxt = Marshal.PtrToStringAnsi(bufA, Math.Min(i, 1024))
 
         PutLog(make_indent(level))
         If i = 0 Then
@@ -567,7 +567,7 @@ Public Class formMain
         Dim bufA As IntPtr = Marshal.AllocCoTaskMem(1024)
 
         i = dshdr2.D_GetItem(rmsg, rmsg.nextx, bufA, 1024)
-        ptxt = Marshal.PtrToStringAnsi(bufA)
+        If i > 0 Then ptxt = Marshal.PtrToStringAnsi(bufA, Math.Min(i, 1024))
 
         PutLog(make_indent(level))
         If i = 0 Then

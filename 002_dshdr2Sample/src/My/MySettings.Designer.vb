@@ -43,3 +43,16 @@ Partial Friend NotInheritable Class MySettings
     End Property
 End Class
 End Namespace
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module MySettingsProperty
+
+        Friend ReadOnly Property Settings() As Global.dshdr2Sample.My.MySettings
+            Get
+                Return Global.dshdr2Sample.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
