@@ -292,8 +292,12 @@ static void pump_port(int pt)
             fcntl(p->sock, F_SETFL, fcntl(p->sock, F_GETFL) | O_NONBLOCK);
         } else {
             struct addrinfo *ai;
-            if (now_ms() < p->retry_ms || (p->sock = new_socket(p, &ai)) < 0)
+            if (now_ms() < p->retry_ms)
                 return;
+            if ((p->sock = new_socket(p, &ai)) < 0) {
+                close_link(p);
+                return;
+            }
             int r = connect(p->sock, ai->ai_addr, ai->ai_addrlen);
             freeaddrinfo(ai);
             if (r < 0 && errno != EINPROGRESS) {
@@ -365,6 +369,15 @@ static int check_device(int dv)
     return EI_NORMAL;
 }
 
+static int check_port(int pt)
+{
+    if (!drv_open)
+        return EI_DVR_NOT_OPENED;
+    if (pt < 0 || pt >= MAX_PORT || !ports[pt].defined)
+        return EI_PORT_UNDEFINED;
+    return ports[pt].opened ? EI_NORMAL : EI_PORT_NOT_OPENED;
+}
+
 static TRID *find_trid(int trid)
 {
     if (trid < 1 || trid > MAX_TRID || trids[trid - 1].state == T_FREE)
@@ -433,14 +446,10 @@ int D_StopDriver(void)
 
 int D_StartPort(int pt)
 {
-    if (!drv_open)
-        return EI_DVR_NOT_OPENED;
-    if (pt < 0 || pt >= MAX_PORT || !ports[pt].defined)
-        return EI_PORT_UNDEFINED;
+    int e = check_port(pt);
+    if (e != EI_PORT_NOT_OPENED)
+        return e ? e : EI_PORT_ALREADY_OPENED;
     PORT *p = &ports[pt];
-    if (p->opened)
-        return EI_PORT_ALREADY_OPENED;
-    p->sock = p->lsock = -1;
     p->retry_ms = 0;
     if (p->passive) {
         struct addrinfo *ai;
@@ -463,13 +472,10 @@ int D_StartPort(int pt)
 
 int D_StopPort(int pt)
 {
-    if (!drv_open)
-        return EI_DVR_NOT_OPENED;
-    if (pt < 0 || pt >= MAX_PORT || !ports[pt].defined)
-        return EI_PORT_UNDEFINED;
+    int e = check_port(pt);
+    if (e)
+        return e;
     PORT *p = &ports[pt];
-    if (!p->opened)
-        return EI_PORT_NOT_OPENED;
     close_link(p);
     if (p->lsock >= 0)
         close(p->lsock);
@@ -480,12 +486,9 @@ int D_StopPort(int pt)
 
 int D_StartDevice(int dv)
 {
-    if (!drv_open)
-        return EI_DVR_NOT_OPENED;
-    if (dv < 0 || dv >= MAX_DEVICE || !devices[dv].defined)
-        return EI_DEVICE_UNDEFINED;
-    if (devices[dv].opened)
-        return EI_DEVICE_ALREADY_OPENED;
+    int e = check_device(dv);
+    if (e != EI_DEVICE_NOT_OPENED)
+        return e ? e : EI_DEVICE_ALREADY_OPENED;
     if (!ports[devices[dv].port].opened)
         return EI_PORT_NOT_OPENED;
     devices[dv].opened = 1;
