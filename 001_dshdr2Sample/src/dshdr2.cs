@@ -108,7 +108,7 @@ namespace dshdr2Sample
         [DllImport(DLL, EntryPoint = "_D_GetItem@16")]
         public static extern int D_GetItem_BOOL(ref DSHMSG msg, int icode, ref byte data, int size);
         [DllImport(DLL, EntryPoint = "_D_GetItem@16")]
-        public static extern int D_GetItem_I1(ref DSHMSG msg, int icode, ref byte data, int size);
+        public static extern int D_GetItem_I1(ref DSHMSG msg, int icode, ref sbyte data, int size);
         [DllImport(DLL, EntryPoint = "_D_GetItem@16")]
         public static extern int D_GetItem_I2(ref DSHMSG msg, int icode, ref short data, int size);
         [DllImport(DLL, EntryPoint = "_D_GetItem@16")]

@@ -211,6 +211,7 @@ namespace dshdr2Sample
             if (ei < 0)
             {
                 OutLog(" S5F1 PutItem error x = " + x.ToString());
+                Marshal.FreeCoTaskMem(smsg.buffer);
                 return;
             }
 
@@ -280,6 +281,7 @@ namespace dshdr2Sample
             if (ei < 0)
             {
                 OutLog(" S6F11 PutItem error x = " + x.ToString());
+                Marshal.FreeCoTaskMem(smsg.buffer);
                 return;
             }
 
@@ -309,6 +311,7 @@ namespace dshdr2Sample
             if (ei < 0)
             {
                 OutLog(" S2F31 PutItem error x = " + x.ToString());
+                Marshal.FreeCoTaskMem(smsg.buffer);
                 return;
             }
 
@@ -362,6 +365,7 @@ namespace dshdr2Sample
                     // In case 1 the trid belongs to the incoming request. It is handed to
                     // reqmsg_proc so the reply goes out on the same transaction.
                     reqmsg_proc(p_trid, ref dshmsg);
+                    Marshal.FreeCoTaskMem(dshmsg.buffer);
                     break;
 
                 case 2:      // リクエストの送信完了 D_PollDevice
@@ -375,6 +379,7 @@ namespace dshdr2Sample
                     dshdr2.D_FreeTrid(p_trid);
                     if (ei >= 0 && this.cbLog.SelectedIndex == 1)
                         disp_msg_detail(ref dshmsg, R_MSG);
+                    Marshal.FreeCoTaskMem(dshmsg.buffer);
                     break;
 
                 // -14 is the driver's reply timeout for a request sent earlier; only its trid is
@@ -644,7 +649,7 @@ namespace dshdr2Sample
 
         private void disp_I1(ref DSHMSG rmsg)
         {
-            byte[] n = new byte[32];
+            sbyte[] n = new sbyte[32];
             int ei = dshdr2.D_GetItem_I1(ref rmsg, rmsg.next, ref n[0], 32);
             String mi = make_indent(level);
             PutLog(mi);
@@ -964,7 +969,7 @@ namespace dshdr2Sample
                             break;
                         default:
                             smsg.stream = 9;
-                            smsg.function = 11;
+                            smsg.function = 5;
                             ei = dshdr2.D_SendResponse(ref smsg, trid);
                             if (ei >= 0 && this.cbLog.SelectedIndex == 1)
                                 disp_msg_detail(ref smsg, S_MSG);
@@ -1058,7 +1063,7 @@ namespace dshdr2Sample
                 x++;
 
                 t = "VER2.00";
-                ei = dshdr2.D_PutItem_A(ref smsg, (int)DSHDR2.ITEM_TYPE.T_A, t, 6);
+                ei = dshdr2.D_PutItem_A(ref smsg, (int)DSHDR2.ITEM_TYPE.T_A, t, 7);
                 break;
             }
             if (ei < 0)

@@ -203,8 +203,8 @@ namespace dshdr2Sample.Tests
             Click(a, "btnS1F13");
             Assert.True(Pump(() => Log(a).Contains(" S1F14  recv")));
             Assert.Contains(" D_SendRequest(1) = 0\n----------\n S1F13  send length=0\n", Log(a));
-            Assert.Contains(" S1F14  recv length=23\n <L 2\n   <B[1] = 0>\n   <L 2\n     <A[6] = \"DSH100\">\n"
-                + "     <A[6] = \"VER2.0\">\n   >\n >\n", Log(a));
+            Assert.Contains(" S1F14  recv length=24\n <L 2\n   <B[1] = 0>\n   <L 2\n     <A[6] = \"DSH100\">\n"
+                + "     <A[7] = \"VER2.00\">\n   >\n >\n", Log(a));
             Assert.Contains(" S1F13 received\n", Log(b));
         }
 
@@ -259,6 +259,75 @@ namespace dshdr2Sample.Tests
             Assert.Contains(" S1F13 received", Log(a));
             Click(a, "btnAutoPoll");
             Assert.Equal("StopPoll", a.Controls["btnAutoPoll"].Text);
+        }
+
+        [StructLayout(LayoutKind.Sequential)]
+        private struct MallInfo2
+        {
+            public UIntPtr arena, ordblks, smblks, hblks, hblkhd, usmblks, fsmblks, uordblks, fordblks, keepcost;
+        }
+
+        [DllImport("libc")]
+        private static extern MallInfo2 mallinfo2();
+
+        /// <summary>Bytes that the C heap hands out, mapped blocks included.</summary>
+        private static long HeapInUse()
+        {
+            MallInfo2 m = mallinfo2();
+            return (long)m.uordblks.ToUInt64() + (long)m.hblkhd.ToUInt64();
+        }
+
+        [Fact]
+        public void PollFreesTheBufferOfEachRequestAndReplyItTakes()
+        {
+            // The test itself is the peer on Port-2 / Device-2, and its messages carry 60 KB bodies.
+            Click(a, "btnStartDriver");
+            Click(a, "btnStartPort");
+            Click(a, "btnStartDevice");
+            Click(a, "btnAutoPoll");
+            Combo(a, "cbLog").SelectedIndex = 0;
+            dshdr2.D_StartPort(2);
+            dshdr2.D_StartDevice(2);
+            Assert.True(Pump(() => dshdr2.D_CheckReady(2) == 0));
+            var p = new DSHMSG();
+            int trid = 0, taken = 0;
+            // Pump asks once more after the wait, so each poll of the peer's keeps what it got.
+            Func<int, bool> peer = ei =>
+            {
+                bool got = false;
+                return Pump(() => got || (got = dshdr2.D_PollDevice(2, ref p, ref trid) == ei));
+            };
+            Func<bool> poll = () =>
+            {
+                Click(a, "btnPollDevice");
+                return Log(a).Split('\n').Count(l => l == " D_Receive(1) = 0") > taken;
+            };
+            long before = 0;
+            for (int k = 0; k < 9; k++)
+            {
+                // The first round grows the library's own buffers.
+                if (k == 1)
+                    before = HeapInUse();
+                var m = new DSHMSG { buffer = Marshal.AllocCoTaskMem(60100), length = 60100, stream = 6, function = 11, wbit = 1 };
+                dshdr2.D_InitItemPut(ref m);
+                Put(ref m, DSHDR2.ITEM_TYPE.T_B, new byte[60000], 60000);
+                dshdr2.D_SendRequest(2, ref m, ref trid);
+                Assert.True(Pump(poll));
+                taken++;
+                Assert.True(peer(2));
+                dshdr2.D_FreeTrid(trid);
+                Click(a, "btnS1F13");
+                Assert.True(peer(1));
+                m.stream = 1;
+                m.function = 14;
+                m.wbit = 0;
+                dshdr2.D_SendResponse(ref m, trid);
+                Assert.True(Pump(poll));
+                taken++;
+                Marshal.FreeCoTaskMem(m.buffer);
+            }
+            // Eight rounds take sixteen 60 KB bodies; the heap may grow by less than five.
+            Assert.InRange(HeapInUse() - before, long.MinValue, 300000);
         }
 
         [Fact]

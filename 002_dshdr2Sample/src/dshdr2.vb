@@ -134,7 +134,7 @@ Public Class dshdr2
     ''' </summary>
     Declare Function D_GetItem_B Lib "dshdr2.dll" Alias "_D_GetItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As Byte, ByVal size As Int32) As Int32
     Declare Function D_GetItem_BOOL Lib "dshdr2.dll" Alias "_D_GetItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As Byte, ByVal size As Int32) As Int32
-    Declare Function D_GetItem_I1 Lib "dshdr2.dll" Alias "_D_GetItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As Byte, ByVal size As Int32) As Int32
+    Declare Function D_GetItem_I1 Lib "dshdr2.dll" Alias "_D_GetItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As SByte, ByVal size As Int32) As Int32
     Declare Function D_GetItem_I2 Lib "dshdr2.dll" Alias "_D_GetItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As Int16, ByVal size As Int32) As Int32
     Declare Function D_GetItem_I4 Lib "dshdr2.dll" Alias "_D_GetItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As Int32, ByVal size As Int32) As Int32
     Declare Function D_GetItem_I8 Lib "dshdr2.dll" Alias "_D_GetItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As Int64, ByVal size As Int32) As Int32

@@ -588,7 +588,7 @@ Public Class formMain
     Private Sub disp_I1(ByRef rmsg As dshdr2.DSHMSG)
         Dim ind, d As String
         Dim i, k, n As Integer
-        Dim buf(32) As Byte
+        Dim buf(32) As SByte
 
         i = dshdr2.D_GetItem_I1(rmsg, rmsg.nextx, buf(0), 32)
 
@@ -892,8 +892,8 @@ Public Class formMain
                     i = dshdr2.D_SendResponse(wmsg, trid)
                     If i >= 0 And cbLog.SelectedIndex = 1 Then
                         disp_msg_detail(wmsg, S_MSG)
-                        If i < 0 Then OutLog(" S5F2 response error")
                     End If
+                    If i < 0 Then OutLog(" S5F2 response error")
                     n = 1
                 End If
 
@@ -909,8 +909,8 @@ Public Class formMain
                     i = dshdr2.D_SendResponse(wmsg, trid)
                     If i >= 0 And cbLog.SelectedIndex = 1 Then
                         disp_msg_detail(wmsg, S_MSG)
-                        If i < 0 Then OutLog(" S6F12 response error")
                     End If
+                    If i < 0 Then OutLog(" S6F12 response error")
                     n = 1
                 End If
 
