@@ -25,7 +25,7 @@ namespace dshdr2Sample
     public class DSHDR2
     {
         /// <summary>
-        /// The item codes of dshdr2.vb (ICODE_), and T_STOP its end code.
+        /// The item codes of dshdr2.vb (ITEM_), and T_STOP its end code (ICODE_END).
         /// </summary>
         public enum ITEM_TYPE
         {
