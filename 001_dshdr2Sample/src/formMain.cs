@@ -38,7 +38,7 @@ namespace dshdr2Sample
         }
 
 
-        private void Form1_Load(object sender, EventArgs e)
+        private void formMain_Load(object sender, EventArgs e)
         {
             this.Top = 0;
             this.Left = 0;
@@ -1109,7 +1109,7 @@ namespace dshdr2Sample
             OutLog(" 空きtrid数 = " + ntrid);
         }
 
-        private void ｂｔｎErase_Click(object sender, EventArgs e)
+        private void btnErase_Click(object sender, EventArgs e)
         {
             this.txtLog.Text="";
         }
