@@ -86,8 +86,6 @@ namespace dshdr2Sample
         public static extern int D_InitItemPut(ref DSHMSG msg);
         [DllImport(DLL, EntryPoint = "_D_PutItem@16")]
         public static extern int D_PutItem(ref DSHMSG msg, int icode, IntPtr data, int size);
-        [DllImport(DLL, EntryPoint = "_D_PutItem@16")]
-        public static extern int D_PutItem(ref DSHMSG msg, int icode, sbyte data, int size);
         [DllImport(DLL, EntryPoint = "_D_PutItem@16", CharSet = CharSet.Ansi)]
         public static extern int D_PutItem_A(ref DSHMSG msg, int icode, string data, int size);
         [DllImport(DLL, EntryPoint = "_D_PutItem@16")]

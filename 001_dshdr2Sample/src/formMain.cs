@@ -188,12 +188,12 @@ namespace dshdr2Sample
             {
                 // Builds L[3]{B, U4, A[40]}. The list count 3 must match the three items that
                 // follow.
-                ei = dshdr2.D_PutItem(ref smsg, (int)DSHDR2.ITEM_TYPE.T_L, (sbyte)0, 3);
+                ei = dshdr2.D_PutItem(ref smsg, (int)DSHDR2.ITEM_TYPE.T_L, IntPtr.Zero, 3);
                 if (ei < 0) break;
                 x++;
 
                 // This is 129 (0x81).
-                byte b = (byte)((byte)128 + 1);
+                byte b = 128 + 1;
                 ei = dshdr2.D_PutItem_B(ref smsg, (int)DSHDR2.ITEM_TYPE.T_B, ref b, 1);
                 if (ei < 0) break;
                 x++;
@@ -1045,7 +1045,7 @@ namespace dshdr2Sample
             {
                 // Builds L[2]{B, L[2]{A, A}}. Each list count must equal the items put after it,
                 // since receivers and disp_msg_detail walk the message by these counts.
-                ei = dshdr2.D_PutItem(ref smsg, (int)(DSHDR2.ITEM_TYPE.T_L), IntPtr.Zero, 2);
+                ei = dshdr2.D_PutItem(ref smsg, (int)DSHDR2.ITEM_TYPE.T_L, IntPtr.Zero, 2);
                 if (ei < 0) break;
                 x++;
 
@@ -1053,7 +1053,7 @@ namespace dshdr2Sample
                 ei = dshdr2.D_PutItem_B(ref smsg, (int)DSHDR2.ITEM_TYPE.T_B, ref b, 1);
                 if (ei < 0) break;
 
-                ei = dshdr2.D_PutItem(ref smsg, (int)(DSHDR2.ITEM_TYPE.T_L), IntPtr.Zero, 2);
+                ei = dshdr2.D_PutItem(ref smsg, (int)DSHDR2.ITEM_TYPE.T_L, IntPtr.Zero, 2);
                 if (ei < 0) break;
                 x++;
 
