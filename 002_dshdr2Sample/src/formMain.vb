@@ -290,10 +290,10 @@ Public Class formMain
         Dim dev As Integer = get_dev()
 
         i = dshdr2.D_PollDevice(dev, rmsg, trid) 'ポーリング
-        ' The poll result picks the path: 1 a request arrived, 2 a response to one of this tool's
-        ' requests, -14 a T3 timeout. Any other value does nothing.
+        ' The poll result picks the path: EI_POLL_TRUE a request arrived, EI_SEND_OK a response to
+        ' one of this tool's requests, EI_TR_TIMEOUT a T3 timeout. Any other value does nothing.
         Select Case i
-            Case 1 'request msgをトレースに表示
+            Case dshdr2.EI_POLL_TRUE 'request msgをトレースに表示
                 ' The receive buffer is allocated only once a message is waiting. rmsg.buffer
                 ' points at it until the FreeCoTaskMem below, so reqmsg_proc must finish first.
                 Dim bufA As IntPtr = Marshal.AllocCoTaskMem(10000)
@@ -310,7 +310,7 @@ Public Class formMain
                     reqmsg_proc(trid, rmsg) 'メッセージ応答処理
                 End If
                 Marshal.FreeCoTaskMem(bufA)
-            Case 2 'response msgをトレースに表示
+            Case dshdr2.EI_SEND_OK 'response msgをトレースに表示
                 Dim bufA As IntPtr = Marshal.AllocCoTaskMem(10000)
                 rmsg.buffer = bufA
                 rmsg.length = 10000
@@ -323,7 +323,7 @@ Public Class formMain
                 ' failed.
                 dshdr2.D_FreeTrid(trid) 'response は返送したらtrid を解放
                 Marshal.FreeCoTaskMem(bufA)
-            Case -14 'T3Timoutのとき
+            Case dshdr2.EI_TR_TIMEOUT 'T3Timoutのとき
                 OutLog(" T3 timeout")
                 ' No message arrives for a timed-out transaction, so its trid is freed without
                 ' D_Receive.
@@ -448,10 +448,10 @@ Public Class formMain
                     disp_F8(rmsg)
                     ck_level()
 
-                ' 61 ends the walk without a message, while any type not listed logs ItemError and
-                ' ends it too. Every item case above must call ck_level, or the brackets stop
-                ' closing.
-                Case 61
+                ' ICODE_END ends the walk without a message, while any type not listed logs
+                ' ItemError and ends it too. Every item case above must call ck_level, or the
+                ' brackets stop closing.
+                Case dshdr2.ICODE_END
                     i = 1 'command 廃止
 
                 Case Else
@@ -986,7 +986,7 @@ Public Class formMain
         Dim i, trID As Integer
 
         trID = 0
-        i = dshdr2.D_GetDebugInfo_trid(1, trID)
+        i = dshdr2.D_GetDebugInfo_trid(dshdr2.AVAILABLE_TRID, trID)
         OutLog(" Free Trid = " + trID.ToString)
     End Sub
 
