@@ -133,7 +133,6 @@ Public Class formMain
         ' Allocates a 10000-byte unmanaged buffer and points smsg at it. The caller owns
         ' smsg.buffer and must FreeCoTaskMem it after sending and logging. A wbit of 1 marks a
         ' primary that wants a reply; responses pass 0.
-        Dim mem(10000) As Byte
         Dim bufA As IntPtr = Marshal.AllocCoTaskMem(10000)
         '10000byte
 
@@ -206,9 +205,8 @@ Public Class formMain
 
     Private Sub btnS6F11_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnS6F11.Click
         Dim smsg As New dshdr2.DSHMSG
-        Dim i4u4 As UInt32
         Dim i, trid As Integer
-        Dim u4siz, u4id As Integer
+        Dim u4siz, u4id As UInt32
         Dim x_txt As String
 
         setup_dshmsg_for_send(smsg, 6, 11, 1)
@@ -220,15 +218,11 @@ Public Class formMain
             If i < 0 Then Exit While
 
             u4siz = 0
-            i4u4 = u4siz
-            i = dshdr2.D_PutItem_U4(smsg, dshdr2.ITEM_U4, i4u4, 1)
-            u4siz = i4u4
+            i = dshdr2.D_PutItem_U4(smsg, dshdr2.ITEM_U4, u4siz, 1)
             If i < 0 Then Exit While
 
             u4id = 1230000
-            i4u4 = u4id
-            i = dshdr2.D_PutItem_U4(smsg, dshdr2.ITEM_U4, i4u4, 1)
-            u4id = i4u4
+            i = dshdr2.D_PutItem_U4(smsg, dshdr2.ITEM_U4, u4id, 1)
             If i < 0 Then Exit While
 
             i = dshdr2.D_PutItem(smsg, dshdr2.ITEM_L, System.IntPtr.Zero, 1)
@@ -849,10 +843,10 @@ Public Class formMain
     Private Sub reqmsg_proc(ByVal trid As Integer, ByRef rmsg As dshdr2.DSHMSG)
         Dim i, n As Integer
         Dim wmsg As New dshdr2.DSHMSG
-        Dim sys As Integer
+        Dim s As Integer
         Dim f As Integer
 
-        sys = rmsg.s
+        s = rmsg.s
         f = rmsg.f
         Dim bufA As IntPtr = Marshal.AllocCoTaskMem(10000)
         wmsg.buffer = bufA
@@ -860,13 +854,13 @@ Public Class formMain
 
         ' wmsg starts as function 0 with no items and wbit 0. Handled cases change f and add the
         ' body before replying.
-        wmsg.s = sys
+        wmsg.s = s
         wmsg.f = 0
         wmsg.wbit = 0
         n = 0
         dshdr2.D_InitItemPut(wmsg)
 
-        Select Case sys 'メッセージSxxFxx発生時の処理を定義
+        Select Case s 'メッセージSxxFxx発生時の処理を定義
             Case 1
                 If f = 13 Then
                     OutLog(" S1F13 received")
