@@ -209,7 +209,7 @@ Public Class dshdr2
     Declare Function D_PutItem_U4 Lib "dshdr2.dll" Alias "_D_PutItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As UInt32, ByVal size As Int32) As Int32
     Declare Function D_PutItem_U8 Lib "dshdr2.dll" Alias "_D_PutItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As UInt64, ByVal size As Int32) As Int32
     Declare Function D_PutItem_F4 Lib "dshdr2.dll" Alias "_D_PutItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As Single, ByVal size As Int32) As Int32
-    Declare Function D_PutItem_F4 Lib "dshdr2.dll" Alias "_D_PutItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As Double, ByVal size As Int32) As Int32
+    Declare Function D_PutItem_F8 Lib "dshdr2.dll" Alias "_D_PutItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As Double, ByVal size As Int32) As Int32
     Declare Function D_PutItem_BOOL Lib "dshdr2.dll" Alias "_D_PutItem@16" (ByRef msg As DSHMSG, ByVal icode As Int32, ByRef data As Boolean, ByVal size As Int32) As Int32
 
     ''' <summary>
