@@ -536,8 +536,8 @@ Public Class formMain
         Dim bufA As IntPtr = Marshal.AllocCoTaskMem(1024)        'block errorになるので
 
         i = dshdr2.D_GetItem(rmsg, rmsg.nextx, bufA, 1024)
-        ' The item's bytes carry no terminator, so only its i characters are read, and the text is
-        ' padded with spaces or cut to exactly i characters. Example: i = 6 gives "DSH100".
+        ' The item's bytes carry no terminator, so only its i bytes are read, and the text is
+        ' padded with spaces to exactly i characters. Example: i = 6 gives "DSH100".
         If i > 0 Then ptxt = Marshal.PtrToStringAnsi(bufA, Math.Min(i, 1024))
 
         PutLog(make_indent(level))
@@ -547,7 +547,6 @@ Public Class formMain
             While ptxt.Length < i
                 ptxt = ptxt + " "
             End While
-            If ptxt.Length > i Then ptxt = ptxt.Remove(i, ptxt.Length - i)
             OutLog(" <A(" + i.ToString + ") = " + ptxt + ">")
         Else
             OutLog(" ITEM_A get error")
@@ -570,7 +569,6 @@ Public Class formMain
             While ptxt.Length < i
                 ptxt = ptxt + " "
             End While
-            If ptxt.Length > i Then ptxt = ptxt.Remove(i, ptxt.Length - i)
             OutLog(" <J(" + i.ToString + ") = " + ptxt + ">")
         Else
             OutLog(" ITEM_A get error")
